@@ -1,0 +1,332 @@
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.ComponentModel
+Imports Sft_WSDL_Libs
+Imports System.Web
+Imports System.Web.Script.Services
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.IO
+Imports System.Security.AccessControl
+Imports System.Security.Principal
+
+
+Imports System.Reflection
+
+
+<System.Web.Services.WebService(Namespace:="http://www.w3.org/2001/XMLSchema")>
+<System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1)>
+<ToolboxItem(False)>
+Public Class Sft
+    Inherits System.Web.Services.WebService
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub LoadSale(ByVal user As String, ByVal password As String, ByVal strDBDate As String, ByVal strFact As String, ByVal strFactDateBegin As String, ByVal strFactDateEnd As String, ByVal strReadBkFile As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString, strDBDate & " // " & strFact & " // " & strFactDateBegin & " // " & strFactDateEnd & " // " & strReadBkFile, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.LoadSale(user, password, strDBDate, strFact, strFactDateBegin, strFactDateEnd, strIpAddress, strReadBkFile)
+        Dim strException As String = ""
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub SaveSale(ByVal user As String, ByVal password As String, ByVal strDBDate As String, ByVal strDSet As String, ByVal strBK As String, ByVal strDwn As String, ByVal strInvR As String, ByVal folFix As String, ByVal lastFol As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDate & " // DataSet // " & strBK & " // " & strDwn & " // " & strInvR, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.SaveSale(user, password, strDBDate, strBK, strIpAddress, strDSet, strDwn, strInvR, folFix, lastFol)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub CleanUpSales(ByVal user As String, ByVal password As String, ByVal strDBDates As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDates, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.CleanUpSales(user, password, strDBDates, strIpAddress)
+        Dim strException As String = ""
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub BkSale(ByVal user As String, ByVal password As String, ByVal strDBDate As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDate, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.BKSale(user, password, strDBDate, strIpAddress)
+        Dim strException As String = ""
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub UpdateData(ByVal user As String, ByVal password As String, ByVal PdvSvr As String, ByVal PdvUsr As String, ByVal PdvPas As String, ByVal FacSvr As String, ByVal FacUsr As String, ByVal FacPas As String, ByVal FacLic As String, ByVal PortHf As String, ByVal PortTS As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), PdvSvr & " // " & PdvUsr & " // *** // " & FacSvr & " // " & FacUsr & " // *** // " & FacLic & " // " & PortHf & " // " & PortTS, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.UpdateData(user, password, PdvSvr, PdvUsr, PdvPas, FacSvr, FacUsr, FacPas, FacLic, PortHf, PortTS, strIpAddress)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub RequestData(ByVal user As String, ByVal password As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), "", strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.RequestData(user, password, strIpAddress)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub RequestRfc(ByVal user As String, ByVal password As String, ByVal strFactDateBegin As String, ByVal strFactDateEnd As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strFactDateBegin & " // " & strFactDateEnd, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.RequestRfc(user, password, strFactDateBegin, strFactDateEnd, strIpAddress)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub UpdateEmailData(ByVal user As String, ByVal password As String, ByVal EmailAccount As String, ByVal EmailPassword As String, ByVal EmailServer As String, ByVal EmailPort As String, ByVal EmailSSL As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), EmailAccount & "**PassWord** // " & EmailServer & " // " & EmailPort & " // " & EmailSSL, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.UpdateEmailData(user, password, EmailAccount, EmailPassword, EmailServer, EmailPort, EmailSSL, strIpAddress)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub RequestEmailData(ByVal user As String, ByVal password As String, ByVal strType As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strType, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.RequestEmailData(user, password, strType, strIpAddress)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    <WebMethod()>
+    <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
+    Public Sub SendBKSaleFile(ByVal user As String, ByVal password As String, ByVal strEmailTo As String, ByVal strDBDate As String, ByVal strF As String, ByVal strSucName As String, ByVal bolInvR As String)
+        Dim strIpAddress As String
+        Try
+            strIpAddress = GetIpAddress()
+        Catch ex As Exception
+            strIpAddress = String.Empty
+        End Try
+        ChangeP()
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strEmailTo & " // " & strDBDate & " // " & strF & " // " & strSucName, strIpAddress)
+        Dim sftutils As New SftUtils()
+        Dim str_streamResult As System.IO.Stream = sftutils.SendEmailSale(user, password, strEmailTo, strDBDate, strF, strSucName, bolInvR, strIpAddress)
+        Dim strException As String = ""
+
+        Dim objReader As New StreamReader(str_streamResult)
+        strException = objReader.ReadToEnd()
+        objReader.Close()
+        str_streamResult.Close()
+        HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
+        HttpContext.Current.Response.Write(strException)
+    End Sub
+
+    Public Sub ChangeP()
+        Change_Perms(IO.Path.GetPathRoot(Environment.SystemDirectory) & "ManSft\")
+        Change_Perms(HttpContext.Current.Server.MapPath("."))
+
+    End Sub
+
+    Public Function GetIpAddress() As String
+        Dim strIPAddress As String = HttpContext.Current.Request.UserHostAddress
+        If strIPAddress Is Nothing Then
+            Return Nothing
+        End If
+
+        ' Convert To IPAddress
+        Dim ipAddress As IPAddress = Nothing
+        IPAddress.TryParse(strIPAddress, ipAddress)
+        If (ipAddress.AddressFamily = System.Net.Sockets.AddressFamily.InterNetworkV6) Then
+            Dim hostEntry As System.Net.IPHostEntry = Dns.GetHostEntry(ipAddress)
+            ipAddress = hostEntry.AddressList.First(Function(x) x.AddressFamily = AddressFamily.InterNetwork)
+        End If
+        Return ipAddress.ToString()
+    End Function
+
+    Public Sub WriteRequestLog(ByVal strP As String, ByVal strW As String, ByVal mIp As String)
+        Try
+            Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
+            Dim objWriterL = New StreamWriter(IO.Path.GetPathRoot(Environment.SystemDirectory) & "ManSft\WSDL\WSDL_Requests.log", True)
+            objWriterL.WriteLine(strFecha & " >> /> " & mIp.PadLeft(16, " "c) & " -- " & strP & " -- " & strW)
+            objWriterL.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+
+    Public Sub Change_Perms_v1(ByVal group As String, ByVal FolderPath As String)
+        Try
+            ' Get a FileSecurity object that represents the 
+            ' current security settings.
+            Dim PrimaryGrupo As String = group
+            Dim DirectoryInfo = New DirectoryInfo(FolderPath)
+
+            Dim dSecurity = New DirectorySecurity()
+            dSecurity = DirectoryInfo.GetAccessControl()
+            dSecurity.AddAccessRule(New FileSystemAccessRule(PrimaryGrupo, FileSystemRights.FullControl,
+                InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow))
+            DirectoryInfo.SetAccessControl(dSecurity)
+
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Public Sub Change_Perms(ByVal FolderPath As String)
+        Try
+            Dim _GrupoNames() As String = {"EVERYONE", "TODOS"}
+            Dim _PrimaryGrupo As String = Nothing
+            Dim dSecurity As DirectorySecurity
+            For Each _PrimaryGrupoCandidate As String In _GrupoNames
+                Try
+                    Dim sid = DirectCast(New NTAccount(_PrimaryGrupoCandidate).Translate(GetType(SecurityIdentifier)), SecurityIdentifier)
+                    ' Yes!
+                    _PrimaryGrupo = _PrimaryGrupoCandidate
+                    Exit For
+                Catch e As IdentityNotMappedException
+                    ' No!
+                End Try
+            Next
+
+            If _PrimaryGrupo Is Nothing Then
+                Exit Sub
+            End If
+
+            Dim PrimaryGrupo = _PrimaryGrupo
+            Dim DirectoryInfo = New DirectoryInfo(FolderPath)
+
+            dSecurity = DirectoryInfo.GetAccessControl()
+            dSecurity.AddAccessRule(New FileSystemAccessRule(PrimaryGrupo, FileSystemRights.FullControl,
+                InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow))
+            DirectoryInfo.SetAccessControl(dSecurity)
+
+        Catch ex As Exception
+        End Try
+    End Sub
+
+End Class
