@@ -19,6 +19,7 @@ Imports System.Reflection
 <ToolboxItem(False)>
 Public Class Sft
     Inherits System.Web.Services.WebService
+    Public Shared ReadOnly ManSftPath As String = IO.Path.GetPathRoot(Environment.SystemDirectory & IO.Path.DirectorySeparatorChar) & "ManSft\"
 
     <WebMethod()>
     <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
@@ -248,7 +249,7 @@ Public Class Sft
     End Sub
 
     Public Sub ChangeP()
-        Change_Perms(IO.Path.GetPathRoot(Environment.SystemDirectory) & "ManSft\")
+        Change_Perms(ManSftPath)
         Change_Perms(HttpContext.Current.Server.MapPath("."))
 
     End Sub
@@ -272,7 +273,7 @@ Public Class Sft
     Public Sub WriteRequestLog(ByVal strP As String, ByVal strW As String, ByVal mIp As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
-            Dim objWriterL = New StreamWriter(IO.Path.GetPathRoot(Environment.SystemDirectory) & "ManSft\WSDL\WSDL_Requests.log", True)
+            Dim objWriterL = New StreamWriter(ManSftPath & "WSDL\WSDL_Requests.log", True)
             objWriterL.WriteLine(strFecha & " >> /> " & mIp.PadLeft(16, " "c) & " -- " & strP & " -- " & strW)
             objWriterL.Close()
         Catch ex As Exception

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Sft.asmx.vb" Class="Sft_WSDL.Sft" %>
