@@ -5,6 +5,7 @@ Namespace Global.Sft_WSDL_Libs
         Private ReadOnly strEmailKeys() As String = {"EmailAccount", "EmailPassword", "EmailServer", "EmailPort", "EmailSSL"}
         Private ReadOnly strPassKeys() As String = {"PdvPas", "FacPas", "EmailPassword"}
         Private Const strSalesWhere As String = " FROM sales WHERE sale_date >= @b AND sale_date < @e"
+        Private Const strInvoicesWhere As String = " FROM invoices WHERE invoice_date >= @b AND invoice_date < @e"
 
         Public Function UpdateData(ByVal user As String, ByVal password As String, ByVal PdvSvr As String, ByVal PdvUsr As String, ByVal PdvPas As String, ByVal FacSvr As String, ByVal FacUsr As String, ByVal FacPas As String, ByVal FacLic As String, ByVal PortHf As String, ByVal PortTS As String, ByVal strIpAddress As String) As Stream
             Return Answer(user, password, Function() WriteValues(password, strDataKeys, PdvSvr, PdvUsr, PdvPas, FacSvr, FacUsr, FacPas, FacLic, PortHf, PortTS))
@@ -36,7 +37,7 @@ Namespace Global.Sft_WSDL_Libs
                                               Dim dsSale As DataSet = If(IsYes(strReadBkFile), ReadBackup(strDBDate), ReadSales(password, strDBDate))
                                               If IsYes(strFact) Then
                                                   Using objConn As MySqlConnection = Connect(password, "Fac")
-                                                      Dim objAdapter As New MySqlDataAdapter(Command(objConn, "SELECT folio, invoice_date, rfc, total FROM invoices WHERE invoice_date >= @b AND invoice_date < @e ORDER BY folio", strFactDateBegin, strFactDateEnd))
+                                                      Dim objAdapter As New MySqlDataAdapter(Command(objConn, "SELECT folio, invoice_date, rfc, total" & strInvoicesWhere & " ORDER BY folio", strFactDateBegin, strFactDateEnd))
                                                       objAdapter.Fill(dsSale, "Invoices")
                                                   End Using
                                               End If
@@ -84,7 +85,7 @@ Namespace Global.Sft_WSDL_Libs
         Public Function RequestRfc(ByVal user As String, ByVal password As String, ByVal strFactDateBegin As String, ByVal strFactDateEnd As String, ByVal strIpAddress As String) As Stream
             Return Answer(user, password, Function()
                                               Dim lstRfc As New List(Of String)
-                                              Using objConn As MySqlConnection = Connect(password, "Fac"), objReader As MySqlDataReader = Command(objConn, "SELECT DISTINCT rfc FROM invoices WHERE invoice_date >= @b AND invoice_date < @e ORDER BY rfc", strFactDateBegin, strFactDateEnd).ExecuteReader()
+                                              Using objConn As MySqlConnection = Connect(password, "Fac"), objReader As MySqlDataReader = Command(objConn, "SELECT DISTINCT rfc" & strInvoicesWhere & " ORDER BY rfc", strFactDateBegin, strFactDateEnd).ExecuteReader()
                                                   While objReader.Read()
                                                       lstRfc.Add(objReader.GetString(0))
                                                   End While
