@@ -265,7 +265,7 @@ Public Class Sft
         IPAddress.TryParse(strIPAddress, ipAddress)
         If (ipAddress.AddressFamily = System.Net.Sockets.AddressFamily.InterNetworkV6) Then
             Dim hostEntry As System.Net.IPHostEntry = Dns.GetHostEntry(ipAddress)
-            ipAddress = hostEntry.AddressList.First(Function(x) x.AddressFamily = AddressFamily.InterNetwork)
+            ipAddress = If(hostEntry.AddressList.FirstOrDefault(Function(x) x.AddressFamily = AddressFamily.InterNetwork), ipAddress)
         End If
         Return ipAddress.ToString()
     End Function
@@ -300,7 +300,7 @@ Public Class Sft
 
     Public Sub Change_Perms(ByVal FolderPath As String)
         Try
-            Dim _GrupoNames() As String = {"EVERYONE", "TODOS"}
+            Dim _GrupoNames() As String = {WindowsIdentity.GetCurrent().Name}
             Dim _PrimaryGrupo As String = Nothing
             Dim dSecurity As DirectorySecurity
             For Each _PrimaryGrupoCandidate As String In _GrupoNames

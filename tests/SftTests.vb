@@ -39,9 +39,9 @@ Public Class SftTests
 
     <Fact>
     Public Sub RequestEmailDataGivesAllOrOneValue()
-        CallSft("UpdateEmailData", "EmailAccount", "pos@example.com", "EmailPassword", "secret", "EmailServer", "127.0.0.1", "EmailPort", "2525", "EmailSSL", "0")
-        Assert.Equal("{""EmailAccount"":""pos@example.com"",""EmailPassword"":""secret"",""EmailServer"":""127.0.0.1"",""EmailPort"":""2525"",""EmailSSL"":""0""}", CallSft("RequestEmailData", "strType", "")("Data").ToJsonString())
-        Assert.Equal("secret", CallSft("RequestEmailData", "strType", "EmailPassword")("Data").ToString())
+        CallSft("UpdateEmailData", "EmailAccount", "pos@example.com", "EmailPassword", "contraseña", "EmailServer", "127.0.0.1", "EmailPort", "2525", "EmailSSL", "0")
+        Assert.Equal("{""EmailAccount"":""pos@example.com"",""EmailPassword"":""contrase\u00F1a"",""EmailServer"":""127.0.0.1"",""EmailPort"":""2525"",""EmailSSL"":""0""}", CallSft("RequestEmailData", "strType", "")("Data").ToJsonString())
+        Assert.Equal("contraseña", CallSft("RequestEmailData", "strType", "EmailPassword")("Data").ToString())
     End Sub
 
     <Fact>
