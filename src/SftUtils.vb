@@ -35,12 +35,7 @@ Namespace Global.Sft_WSDL_Libs
         Public Function LoadSale(ByVal user As String, ByVal password As String, ByVal strDBDate As String, ByVal strFact As String, ByVal strFactDateBegin As String, ByVal strFactDateEnd As String, ByVal strIpAddress As String, ByVal strReadBkFile As String) As Stream
             Return Answer(user, password, Function()
                                               Dim dsSale As DataSet = If(IsYes(strReadBkFile), ReadBackup(strDBDate), ReadSales(password, strDBDate))
-                                              If IsYes(strFact) Then
-                                                  Using objConn As MySqlConnection = Connect(password, "Fac")
-                                                      Dim objAdapter As New MySqlDataAdapter(Command(objConn, "SELECT folio, invoice_date, rfc, total" & strInvoicesWhere & " ORDER BY folio", strFactDateBegin, strFactDateEnd))
-                                                      objAdapter.Fill(dsSale, "Invoices")
-                                                  End Using
-                                              End If
+                                              If IsYes(strFact) Then Fill(dsSale, "Invoices", password, "Fac", "SELECT folio, invoice_date, rfc, total" & strInvoicesWhere & " ORDER BY folio", strFactDateBegin, strFactDateEnd)
                                               Return dsSale
                                           End Function)
         End Function
@@ -189,13 +184,17 @@ Namespace Global.Sft_WSDL_Libs
             Return objCmd
         End Function
 
-        Private Function ReadSales(ByVal password As String, ByVal strDBDate As String) As DataSet
-            Dim dsSale As New DataSet()
-            Using objConn As MySqlConnection = Connect(password, "Pdv")
-                Dim objAdapter As New MySqlDataAdapter(Command(objConn, "SELECT folio, sale_date, total, invoiced" & strSalesWhere & " ORDER BY folio", strDBDate, strDBDate))
-                objAdapter.Fill(dsSale, "Sales")
+        ' Fills strTable of dsSale with the rows that strSql gives from strSystem's database for the days from strDateBegin to strDateEnd.
+        Private Function Fill(ByVal dsSale As DataSet, ByVal strTable As String, ByVal password As String, ByVal strSystem As String, ByVal strSql As String, ByVal strDateBegin As String, ByVal strDateEnd As String) As DataSet
+            Using objConn As MySqlConnection = Connect(password, strSystem)
+                Dim objAdapter As New MySqlDataAdapter(Command(objConn, strSql, strDateBegin, strDateEnd))
+                objAdapter.Fill(dsSale, strTable)
             End Using
             Return dsSale
+        End Function
+
+        Private Function ReadSales(ByVal password As String, ByVal strDBDate As String) As DataSet
+            Return Fill(New DataSet(), "Sales", password, "Pdv", "SELECT folio, sale_date, total, invoiced" & strSalesWhere & " ORDER BY folio", strDBDate, strDBDate)
         End Function
 
         Private Function BackupFile(ByVal strDBDate As String) As String
