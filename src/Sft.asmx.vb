@@ -33,14 +33,14 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString, strDBDate & " // " & strFact & " // " & strFactDateBegin & " // " & strFactDateEnd & " // " & strReadBkFile, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.LoadSale(user, password, strDBDate, strFact, strFactDateBegin, strFactDateEnd, strIpAddress, strReadBkFile)
-        Dim strException As String = ""
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim streamResult As System.IO.Stream = sftutils.LoadSale(user, password, strDBDate, strFact, strFactDateBegin, strFactDateEnd, strIpAddress, strReadBkFile)
+        Dim strResult As String = ""
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -55,15 +55,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDate & " // DataSet // " & strBK & " // " & strDwn & " // " & strInvR, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.SaveSale(user, password, strDBDate, strBK, strIpAddress, strDSet, strDwn, strInvR, folFix, lastFol)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.SaveSale(user, password, strDBDate, strBK, strIpAddress, strDSet, strDwn, strInvR, folFix, lastFol)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -78,14 +78,14 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDates, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.CleanUpSales(user, password, strDBDates, strIpAddress)
-        Dim strException As String = ""
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim streamResult As System.IO.Stream = sftutils.CleanUpSales(user, password, strDBDates, strIpAddress)
+        Dim strResult As String = ""
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -100,14 +100,14 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDate, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.BKSale(user, password, strDBDate, strIpAddress)
-        Dim strException As String = ""
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim streamResult As System.IO.Stream = sftutils.BKSale(user, password, strDBDate, strIpAddress)
+        Dim strResult As String = ""
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -122,15 +122,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), PdvSvr & " // " & PdvUsr & " // *** // " & FacSvr & " // " & FacUsr & " // *** // " & FacLic & " // " & PortHf & " // " & PortTS, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.UpdateData(user, password, PdvSvr, PdvUsr, PdvPas, FacSvr, FacUsr, FacPas, FacLic, PortHf, PortTS, strIpAddress)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.UpdateData(user, password, PdvSvr, PdvUsr, PdvPas, FacSvr, FacUsr, FacPas, FacLic, PortHf, PortTS, strIpAddress)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -145,15 +145,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), "", strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.RequestData(user, password, strIpAddress)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.RequestData(user, password, strIpAddress)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -168,15 +168,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strFactDateBegin & " // " & strFactDateEnd, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.RequestRfc(user, password, strFactDateBegin, strFactDateEnd, strIpAddress)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.RequestRfc(user, password, strFactDateBegin, strFactDateEnd, strIpAddress)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -191,15 +191,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), EmailAccount & "**PassWord** // " & EmailServer & " // " & EmailPort & " // " & EmailSSL, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.UpdateEmailData(user, password, EmailAccount, EmailPassword, EmailServer, EmailPort, EmailSSL, strIpAddress)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.UpdateEmailData(user, password, EmailAccount, EmailPassword, EmailServer, EmailPort, EmailSSL, strIpAddress)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -214,15 +214,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strType, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.RequestEmailData(user, password, strType, strIpAddress)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.RequestEmailData(user, password, strType, strIpAddress)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     <WebMethod()>
@@ -237,15 +237,15 @@ Public Class Sft
         ChangeP()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strEmailTo & " // " & strDBDate & " // " & strF & " // " & strSucName, strIpAddress)
         Dim sftutils As New SftUtils()
-        Dim str_streamResult As System.IO.Stream = sftutils.SendEmailSale(user, password, strEmailTo, strDBDate, strF, strSucName, bolInvR, strIpAddress)
-        Dim strException As String = ""
+        Dim streamResult As System.IO.Stream = sftutils.SendEmailSale(user, password, strEmailTo, strDBDate, strF, strSucName, bolInvR, strIpAddress)
+        Dim strResult As String = ""
 
-        Dim objReader As New StreamReader(str_streamResult)
-        strException = objReader.ReadToEnd()
+        Dim objReader As New StreamReader(streamResult)
+        strResult = objReader.ReadToEnd()
         objReader.Close()
-        str_streamResult.Close()
+        streamResult.Close()
         HttpContext.Current.Response.ContentType = "application/json;charset=utf-8"
-        HttpContext.Current.Response.Write(strException)
+        HttpContext.Current.Response.Write(strResult)
     End Sub
 
     Public Sub ChangeP()
@@ -270,11 +270,11 @@ Public Class Sft
         Return ipAddress.ToString()
     End Function
 
-    Public Sub WriteRequestLog(ByVal strP As String, ByVal strW As String, ByVal mIp As String)
+    Public Sub WriteRequestLog(ByVal strMethod As String, ByVal strParams As String, ByVal mIp As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
             Dim objWriterL = New StreamWriter(ManSftPath & "WSDL\WSDL_Requests.log", True)
-            objWriterL.WriteLine(strFecha & " >> /> " & mIp.PadLeft(16, " "c) & " -- " & strP & " -- " & strW)
+            objWriterL.WriteLine(strFecha & " >> /> " & mIp.PadLeft(16, " "c) & " -- " & strMethod & " -- " & strParams)
             objWriterL.Close()
         Catch ex As Exception
         End Try
