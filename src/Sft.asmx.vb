@@ -31,7 +31,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString, strDBDate & " // " & strFact & " // " & strFactDateBegin & " // " & strFactDateEnd & " // " & strReadBkFile, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDate & " // " & strFact & " // " & strFactDateBegin & " // " & strFactDateEnd & " // " & strReadBkFile, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.LoadSale(user, password, strDBDate, strFact, strFactDateBegin, strFactDateEnd, strIpAddress, strReadBkFile)
         Dim strResult As String = ""
@@ -53,7 +53,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDate & " // DataSet // " & strBK & " // " & strDwn & " // " & strInvR, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDate & " // DataSet // " & strBK & " // " & strDwn & " // " & strInvR, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.SaveSale(user, password, strDBDate, strBK, strIpAddress, strDSet, strDwn, strInvR, folFix, lastFol)
         Dim strResult As String = ""
@@ -76,7 +76,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDates, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDates, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.CleanUpSales(user, password, strDBDates, strIpAddress)
         Dim strResult As String = ""
@@ -98,7 +98,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strDBDate, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDate, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.BKSale(user, password, strDBDate, strIpAddress)
         Dim strResult As String = ""
@@ -120,7 +120,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), PdvSvr & " // " & PdvUsr & " // *** // " & FacSvr & " // " & FacUsr & " // *** // " & FacLic & " // " & PortHf & " // " & PortTS, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, PdvSvr & " // " & PdvUsr & " // *** // " & FacSvr & " // " & FacUsr & " // *** // " & FacLic & " // " & PortHf & " // " & PortTS, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.UpdateData(user, password, PdvSvr, PdvUsr, PdvPas, FacSvr, FacUsr, FacPas, FacLic, PortHf, PortTS, strIpAddress)
         Dim strResult As String = ""
@@ -143,7 +143,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), "", strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, "", strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.RequestData(user, password, strIpAddress)
         Dim strResult As String = ""
@@ -166,7 +166,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strFactDateBegin & " // " & strFactDateEnd, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strFactDateBegin & " // " & strFactDateEnd, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.RequestRfc(user, password, strFactDateBegin, strFactDateEnd, strIpAddress)
         Dim strResult As String = ""
@@ -189,7 +189,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), EmailAccount & "**PassWord** // " & EmailServer & " // " & EmailPort & " // " & EmailSSL, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, EmailAccount & "**PassWord** // " & EmailServer & " // " & EmailPort & " // " & EmailSSL, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.UpdateEmailData(user, password, EmailAccount, EmailPassword, EmailServer, EmailPort, EmailSSL, strIpAddress)
         Dim strResult As String = ""
@@ -212,7 +212,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strType, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strType, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.RequestEmailData(user, password, strType, strIpAddress)
         Dim strResult As String = ""
@@ -235,7 +235,7 @@ Public Class Sft
             strIpAddress = String.Empty
         End Try
         ChangeP()
-        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString(), strEmailTo & " // " & strDBDate & " // " & strF & " // " & strSucName, strIpAddress)
+        WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strEmailTo & " // " & strDBDate & " // " & strF & " // " & strSucName, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.SendEmailSale(user, password, strEmailTo, strDBDate, strF, strSucName, bolInvR, strIpAddress)
         Dim strResult As String = ""
