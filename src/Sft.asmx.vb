@@ -285,12 +285,10 @@ Public Class Sft
         Try
             ' Get a FileSecurity object that represents the 
             ' current security settings.
-            Dim PrimaryGrupo As String = group
             Dim DirectoryInfo = New DirectoryInfo(FolderPath)
 
-            Dim dSecurity = New DirectorySecurity()
-            dSecurity = DirectoryInfo.GetAccessControl()
-            dSecurity.AddAccessRule(New FileSystemAccessRule(PrimaryGrupo, FileSystemRights.FullControl,
+            Dim dSecurity = DirectoryInfo.GetAccessControl()
+            dSecurity.AddAccessRule(New FileSystemAccessRule(group, FileSystemRights.FullControl,
                 InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow))
             DirectoryInfo.SetAccessControl(dSecurity)
 
@@ -301,24 +299,23 @@ Public Class Sft
     Public Sub Change_Perms(ByVal FolderPath As String)
         Try
             Dim _GrupoNames() As String = {WindowsIdentity.GetCurrent().Name}
-            Dim _PrimaryGrupo As String = Nothing
+            Dim PrimaryGrupo As String = Nothing
             Dim dSecurity As DirectorySecurity
             For Each _PrimaryGrupoCandidate As String In _GrupoNames
                 Try
                     Dim sid = DirectCast(New NTAccount(_PrimaryGrupoCandidate).Translate(GetType(SecurityIdentifier)), SecurityIdentifier)
                     ' Yes!
-                    _PrimaryGrupo = _PrimaryGrupoCandidate
+                    PrimaryGrupo = _PrimaryGrupoCandidate
                     Exit For
                 Catch e As IdentityNotMappedException
                     ' No!
                 End Try
             Next
 
-            If _PrimaryGrupo Is Nothing Then
+            If PrimaryGrupo Is Nothing Then
                 Exit Sub
             End If
 
-            Dim PrimaryGrupo = _PrimaryGrupo
             Dim DirectoryInfo = New DirectoryInfo(FolderPath)
 
             dSecurity = DirectoryInfo.GetAccessControl()
