@@ -30,7 +30,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDate & " // " & strFact & " // " & strFactDateBegin & " // " & strFactDateEnd & " // " & strReadBkFile, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.LoadSale(user, password, strDBDate, strFact, strFactDateBegin, strFactDateEnd, strIpAddress, strReadBkFile)
@@ -52,7 +52,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDate & " // DataSet // " & strBK & " // " & strDwn & " // " & strInvR, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.SaveSale(user, password, strDBDate, strBK, strIpAddress, strDSet, strDwn, strInvR, folFix, lastFol)
@@ -75,7 +75,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDates, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.CleanUpSales(user, password, strDBDates, strIpAddress)
@@ -97,7 +97,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strDBDate, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.BKSale(user, password, strDBDate, strIpAddress)
@@ -119,7 +119,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, PdvSvr & " // " & PdvUsr & " // *** // " & FacSvr & " // " & FacUsr & " // *** // " & FacLic & " // " & PortHf & " // " & PortTS, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.UpdateData(user, password, PdvSvr, PdvUsr, PdvPas, FacSvr, FacUsr, FacPas, FacLic, PortHf, PortTS, strIpAddress)
@@ -142,7 +142,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, "", strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.RequestData(user, password, strIpAddress)
@@ -165,7 +165,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strFactDateBegin & " // " & strFactDateEnd, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.RequestRfc(user, password, strFactDateBegin, strFactDateEnd, strIpAddress)
@@ -188,7 +188,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, EmailAccount & "**PassWord** // " & EmailServer & " // " & EmailPort & " // " & EmailSSL, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.UpdateEmailData(user, password, EmailAccount, EmailPassword, EmailServer, EmailPort, EmailSSL, strIpAddress)
@@ -211,7 +211,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strType, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.RequestEmailData(user, password, strType, strIpAddress)
@@ -234,7 +234,7 @@ Public Class Sft
         Catch ex As Exception
             strIpAddress = String.Empty
         End Try
-        ChangeP()
+        ChangeFolderPerms()
         WriteRequestLog(System.Reflection.MethodInfo.GetCurrentMethod.Name, strEmailTo & " // " & strDBDate & " // " & strF & " // " & strSucName, strIpAddress)
         Dim sftutils As New SftUtils()
         Dim streamResult As System.IO.Stream = sftutils.SendEmailSale(user, password, strEmailTo, strDBDate, strF, strSucName, bolInvR, strIpAddress)
@@ -248,7 +248,7 @@ Public Class Sft
         HttpContext.Current.Response.Write(strResult)
     End Sub
 
-    Public Sub ChangeP()
+    Public Sub ChangeFolderPerms()
         Change_Perms(ManSftPath)
         Change_Perms(HttpContext.Current.Server.MapPath("."))
 
@@ -270,11 +270,11 @@ Public Class Sft
         Return ipAddress.ToString()
     End Function
 
-    Public Sub WriteRequestLog(ByVal strMethod As String, ByVal strParams As String, ByVal mIp As String)
+    Public Sub WriteRequestLog(ByVal strMethod As String, ByVal strParams As String, ByVal strIpAddress As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
             Dim objWriterL = New StreamWriter(ManSftPath & "WSDL\WSDL_Requests.log", True)
-            objWriterL.WriteLine(strFecha & " >> /> " & mIp.PadLeft(16, " "c) & " -- " & strMethod & " -- " & strParams)
+            objWriterL.WriteLine(strFecha & " >> /> " & strIpAddress.PadLeft(16, " "c) & " -- " & strMethod & " -- " & strParams)
             objWriterL.Close()
         Catch ex As Exception
         End Try
